@@ -1,0 +1,13 @@
+Public Class Application
+
+    ''' <summary>
+    ''' A new AssemblyInfo for this assembly is built on each access.
+    ''' </summary>
+    Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        <DebuggerHidden()>
+        Get
+            Return New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+
+End Class
