@@ -159,7 +159,7 @@ Public Class MainWindow
     Private Sub mnuHelp_Click(sender As Object, e As RoutedEventArgs) Handles mnuHelp.Click
         Try
             If File.Exists(m_helpfile) Then
-                Diagnostics.Process.Start(m_helpfile)
+                System.Diagnostics.Process.Start(m_helpfile)
             Else
                 MessageBox.Show("No help file available.", My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             End If

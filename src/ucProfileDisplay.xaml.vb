@@ -296,7 +296,7 @@ Public Class ucProfileDisplay
             Dim TempPath As String = Path.GetTempPath
             ' The service writes the covers into the temp folder as PID + "f.jpg" and PID +
             ' "b.jpg". They are read below and then deleted.
-            Dim TCPResult = GetResult($"?cmd=""covers""&""pid=""{PID}""&ol=""true""&file=""{TempPath}""")
+            Dim TCPResult = GetResult($"?cmd=""covers""&pid=""{PID}""&ol=""true""&file=""{TempPath}""")
             If TCPResult.HTTPResult = "200" Then
                 Dim FrontPath As String = Path.Combine(TempPath, PID + "f.jpg")
                 Dim BackPath As String = Path.Combine(TempPath, PID + "b.jpg")
