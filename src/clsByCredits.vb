@@ -1,9 +1,9 @@
 ''' <summary>
-''' The credits of one person for one birth year.
+''' The credits of one person for one birth year. The person is the key that ucAnalyzer stores it
+''' under.
 ''' </summary>
 Public Class clsByCredits
 
-	Public ReadOnly Property Name As String
 	Public ReadOnly Property BirthYear As Integer
 
 	''' <summary>
@@ -13,7 +13,6 @@ Public Class clsByCredits
 	Public ReadOnly Property Credits As New SortedList(Of Integer, clsCreditInfo)
 
 	Public Sub New(Name As String, BirthYear As Integer)
-		Me.Name = Name
 		Me.BirthYear = BirthYear
 	End Sub
 

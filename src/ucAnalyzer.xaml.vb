@@ -1324,9 +1324,8 @@ Public Class ucAnalyzer
 
     '***
     ' I'm adding control F in treeview for title or actor search.  This is a catch-all and just looks for
-    ' any TreeViewItem with content that contains the searched string.  The search routine needs to be
-    ' improved to find child items and expand the parent if the search string is found in children and not
-    ' in the parents (the titles).  Another improvement would be to next child search among all children that
+    ' any TreeViewItem with content that contains the searched string, children included, and expands
+    ' the parents of the item found.  Another improvement would be to next child search among all children that
     ' match a given string.  This level of sophistication is left for later.
     '***
     Private Sub ucAnalyzer_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
