@@ -56,6 +56,12 @@ Public Class JolieTests
 		clsSettings.UseHttpJolie = True
 		m_Server.Stop()
 		Assert.Equal(New Version(0, 0), clsJolie.Ping)
+
+		clsSettings.PortNum = FreePort()
+		Dim garbled As New HttpJolieServer(Path.Combine(m_Folder, "collection.xml"), clsSettings.PortNum, "not a version")
+		garbled.Start()
+		Assert.Equal(New Version(0, 0), clsJolie.Ping)
+		garbled.Stop()
 	End Sub
 
 	<Fact>
