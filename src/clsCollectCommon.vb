@@ -47,7 +47,7 @@ Public Class clsCollectCommon
 	''' </summary>
 	Private Shared Sub ReadThread()
 		SyncLock m_ReadLock
-			If g_CommonNames <> String.Empty OrElse g_CommonNames Is Nothing Then Return
+			If g_CommonNames Is Nothing OrElse g_CommonNames.Length > 0 Then Return  ' Already read, or failed.
 			Try
 				Using wb As New WebClient()
 					wb.Headers.Add("User-Agent: Other")
