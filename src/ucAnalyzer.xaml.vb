@@ -165,12 +165,12 @@ Public Class ucAnalyzer
 
             '*** Setup a structure of credits grouped by birth year.
             Dim cCreditHeirarchy As New SortedList(Of Integer, clsByCredits)
-            ' m_CurrPerson is always a new hierarchy, but m_PersonList keeps the first one stored
-            ' for this name.
+            ' m_CurrPerson is always a new hierarchy, and m_PersonList stores it for this name,
+            ' replacing the one of an earlier run.
             m_CurrPerson = cCreditHeirarchy
 
             ' Start adding people to the list.
-            If Not m_PersonList.ContainsKey(Person) Then m_PersonList.Add(Person, cCreditHeirarchy)
+            m_PersonList(Person) = cCreditHeirarchy
 
             gbOtherNames.Visibility = Visibility.Visible
 
@@ -379,10 +379,9 @@ Public Class ucAnalyzer
 
                 ' Put the person's title data into the credit table.
                 g_CreditList.Clear()
-                ' g_CreditList is refilled from the stored birth-year-0 bucket of each person
-                ' before Analyze regroups it. A person with no year-0 bucket throws here, and the
-                ' error is shown by the Catch below.
-                For Each Cred In m_PersonList(person).Item(0).Credits.Values  ' We're only taking the first element for the year of 0.
+                ' g_CreditList is refilled from every stored birth-year bucket of each person
+                ' before Analyze regroups it.
+                For Each Cred In m_PersonList(person).Values.SelectMany(Function(bc) bc.Credits.Values)
                     g_CreditList.Add(Cred)
                 Next
 
@@ -1152,8 +1151,7 @@ Public Class ucAnalyzer
     End Sub
 
     ''' <summary>
-    ''' Each name is analyzed against whatever g_CreditList holds now; nothing reloads it between
-    ''' names, unlike btnFilter_Click.
+    ''' Like btnFilter_Click, g_CreditList is refilled from m_PersonList before each name is analyzed.
     ''' </summary>
     Public Sub ReScan()
 
@@ -1177,6 +1175,8 @@ Public Class ucAnalyzer
             For indx = 0 To nameList.Count - 1
 
                 ' Now finally call analyze for that person.
+                g_CreditList.Clear()
+                g_CreditList.AddRange(m_PersonList(nameList(indx)).Values.SelectMany(Function(bc) bc.Credits.Values))
                 Analyze(nameList(indx))
 
             Next
