@@ -288,8 +288,9 @@ Public Class ucAnalyzer
                 ' people until btnClear_Click.
                 BuildFilters()
 
-                ' Select the latest item and update treeview.
-                grdStats.SelectedIndex = m_Table.Rows.Count - 1
+                ' Select the latest item and update treeview. The grid may be sorted, so the row is
+                ' selected as an item, not by its table index.
+                grdStats.SelectedItem = m_Table.DefaultView.Cast(Of DataRowView).First(Function(rv) rv.Row Is m_Table.Rows(m_Table.Rows.Count - 1))
                 ' The last row is shown after each bucket, so the tree ends on the last row in the
                 ' table.
                 InitiateTreeView(m_Table.Rows.Count - 1)
@@ -841,7 +842,7 @@ Public Class ucAnalyzer
 
             ' Get the pid.
             Dim subs() = DirectCast(DirectCast(tvCredits.SelectedItem, TreeViewItem).Header, String).Split("|")
-            Dim pid = subs(4)
+            Dim pid = subs(4).Trim
 
             Clipboard.SetText(pid)
 
@@ -901,7 +902,7 @@ Public Class ucAnalyzer
             Else
 
                 ' Title lookup.
-                url = $"https://www.imdb.com/find?s=tt&q={strTbi}&ref_=nv_sr_sm"
+                url = $"https://www.imdb.com/find?s=tt&q={Uri.EscapeDataString(strTbi)}&ref_=nv_sr_sm"
 
             End If
 
@@ -957,8 +958,8 @@ Public Class ucAnalyzer
         Try
 
             ' SelectedIndex is -1 when no row is selected, so a click on empty grid space does
-            ' nothing.
-            If grdStats.SelectedIndex >= 0 Then InitiateTreeView(grdStats.SelectedIndex)
+            ' nothing. The grid may be sorted, so the selected row is found in the table by itself.
+            If grdStats.SelectedIndex >= 0 Then InitiateTreeView(m_Table.Rows.IndexOf(DirectCast(grdStats.SelectedItem, DataRowView).Row))
 
         Catch ex As Exception
 
@@ -1043,9 +1044,9 @@ Public Class ucAnalyzer
 
                 ' Combine credit role into cast if required.
                 Dim strRole = credit.Role
-                ' Folds every Cast variant into "Cast" so it matches the filter names built in
-                ' Analyze.
-                If credit.Role.StartsWith("Cast") Then strRole = "Cast"
+                ' Folds every "Cast: role" credit into "Cast" so it matches the filter names built
+                ' in Analyze; a crew role such as "Casting" keeps its own name.
+                If credit.Role.StartsWith("Cast:") Then strRole = "Cast"
 
                 If m_SelectedFilters.Count = 0 OrElse m_SelectedFilters.Contains(strRole) Then
 
@@ -1191,19 +1192,19 @@ Public Class ucAnalyzer
 
 
     ''' <summary>
-    ''' This writes all of g_CreditList under the selected row's name without its year. The part
-    ''' order and separator must stay matched with Load.
+    ''' This writes the selected row's name without its year and all the credits stored for that
+    ''' name. The part order and separator must stay matched with Load.
     ''' </summary>
     Public Sub Save()
 
         Try
 
             If grdStats.SelectedIndex >= 0 Then
-                Dim srcName As String = DirectCast(m_Table.Rows(grdStats.SelectedIndex).Item("Name"),
+                Dim srcName As String = DirectCast(DirectCast(grdStats.SelectedItem, DataRowView).Item("Name"),
                                                     String).Split("(")(0).Trim
 
-                ' Serialize to a string.
-                Dim creditData = JsonConvert.SerializeObject(g_CreditList)
+                ' Serialize to a string: the credits of every birth year of the selected name.
+                Dim creditData = JsonConvert.SerializeObject(m_PersonList(srcName.ToLower).Values.SelectMany(Function(bc) bc.Credits.Values))
                 ' m_CollectCommon must already exist, which it does once a tree or a load has run.
                 Dim alternates = JsonConvert.SerializeObject(m_CollectCommon.Alternates)
 
@@ -1376,7 +1377,7 @@ Public Class ucAnalyzer
         ' Get the PID to send.
         Dim subs() = DirectCast(DirectCast(tvCredits.SelectedItem, TreeViewItem).Header, String).Split("|")
 
-        Dim pid = subs(4)
+        Dim pid = subs(4).Trim
 
         txtWorking.Visibility = Visibility.Visible
 
