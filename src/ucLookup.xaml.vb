@@ -36,8 +36,8 @@ Public Class ucLookup
 
             ' Date can be incomplete only the Year is imoportant, the default is 1901-01-1 but set it to the real value if it exists
             Dim DB_Date As Date = New Date(1901, 1, 1)
-            If DB_Release IsNot Nothing Then
-                ' Without a Released node the date stays 1901-01-01.
+            If DB_Release IsNot Nothing AndAlso IsDate(DB_Release.InnerText) Then
+                ' Without a Released node, or with a text that is no date, the date stays 1901-01-01.
                 DB_Date = CDate(DB_Release.InnerText)
             End If
 
@@ -60,9 +60,9 @@ Public Class ucLookup
             Dim DB_FullName As String
             With CredNode
                 DB_FullName = String.Format("{0} {1} {2}", .Attributes("FirstName").Value, .Attributes("MiddleName").Value, .Attributes("LastName").Value)
-                ' An empty middle name leaves a double space, which becomes single. Unlike
-                ' GetFullName, this result is not trimmed.
-                DB_FullName = DB_FullName.Replace("  ", " ").ToLower
+                ' An empty middle name leaves a double space, which becomes single. Like
+                ' GetFullName, the result is trimmed, so an empty first or last name leaves no space.
+                DB_FullName = DB_FullName.Replace("  ", " ").ToLower.Trim
             End With
 
             Dim DB_OriginalTitle As String = DvdNode.SelectSingleNode("OriginalTitle").InnerText
@@ -197,7 +197,7 @@ Public Class ucLookup
                 Alternate = .Attributes("CreditedAs").Value
             End With
 
-            If g_SearchedName = FullName Then
+            If g_SearchedName.ToLower = FullName.Trim Then
                 If Alternate <> String.Empty Then
                     ' SortedList.Add throws on a duplicate key, so each alternate name is stored
                     ' once; the value is unused.
