@@ -108,8 +108,9 @@ Partial Public Class ucScraper
                 ElseIf m_PageNum <= NumPages Then
                     Await GetPage(m_PageNum)
                     ' GetPage returns once the postback script has run, not when the new page has
-                    ' loaded. This pause lets the next page appear before GetContent reads it.
-                    Thread.Sleep(m_Sleep)
+                    ' loaded. This pause lets the next page appear before GetContent reads it; it is
+                    ' awaited, so the window stays live and Abort is seen.
+                    Await Task.Delay(m_Sleep)
                     m_Data = Await GetContent()
 
                     Dim strPids As String = String.Join(",", PidList.ToArray)
@@ -129,15 +130,26 @@ Partial Public Class ucScraper
                     End If
                 Else
                     Dim ts As TimeSpan = Now - m_Start
+                    ' The last page is compared with the one before it as well.
+                    If String.Join(",", PidList.ToArray) = m_OldPids Then
+                        MessageBox.Show(String.Format("Scrape delay {0} mSec is too short!", m_Sleep) & vbCrLf & "Change it in Settings!", My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                        m_AllPids.Clear()
+                    End If
                     btnAbort.Visibility = Windows.Visibility.Collapsed
                     m_OldPids = String.Empty
                     ScrapeFinished(m_AllPids)
                 End If
+            ElseIf m_AbortCalled Then
+                ' Abort also ends a page that keeps reading back empty.
+                m_AllPids.Clear()
+                btnAbort.Visibility = Windows.Visibility.Collapsed
+                m_OldPids = String.Empty
+                ScrapeFinished(m_AllPids)
             Else
                 ' Empty content means the read failed. m_PageNum was not advanced, so the same
-                ' page is requested and read again.
+                ' page is requested and read again until it reads or Abort is clicked.
                 Await GetPage(m_PageNum)
-                Thread.Sleep(m_Sleep)
+                Await Task.Delay(m_Sleep)
                 m_Data = Await GetContent()
                 m_bgw.RunWorkerAsync(m_PageNum)
 
@@ -145,6 +157,11 @@ Partial Public Class ucScraper
 
         Catch ex As Exception
             clsError.ShowError(ex)
+            ' A failed page ends the scrape as an abort does, so the browser is enabled again.
+            m_AllPids.Clear()
+            btnAbort.Visibility = Windows.Visibility.Collapsed
+            m_OldPids = String.Empty
+            ScrapeFinished(m_AllPids)
         End Try
     End Sub
 
@@ -303,7 +320,7 @@ Partial Public Class ucScraper
     Public Async Sub SearchCLT(SearchName As String)
         ' SerializeObject turns the name into a quoted script literal, so quotes in it cannot
         ' break the script. Nothing is sent as "".
-        Await webView.CoreWebView2.ExecuteScriptAsync("document.getElementsByName('ctl00$cphMain$txtCredit')[0].setAttribute('value'," & JsonConvert.SerializeObject(If(SearchName, String.Empty)) & ");")
+        Await webView.CoreWebView2.ExecuteScriptAsync("document.getElementsByName('ctl00$cphMain$txtCredit')[0].value = " & JsonConvert.SerializeObject(If(SearchName, String.Empty)) & ";")
         Await webView.CoreWebView2.ExecuteScriptAsync("document.getElementsByName('ctl00$cphMain$btnCreditSearch')[0].click();")
     End Sub
 
@@ -359,6 +376,12 @@ Partial Public Class ucScraper
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
+            ' A scrape that had started ends as an abort does, so the browser is enabled again.
+            If Not webView.IsEnabled Then
+                btnAbort.Visibility = Windows.Visibility.Collapsed
+                m_OldPids = String.Empty
+                ScrapeFinished(New List(Of String))
+            End If
         End Try
     End Sub
 
