@@ -94,22 +94,26 @@ Public Class clsUpdate
 			Catch ex As Exception
 				' A failed download returns False without showing an error.
 				Return False
+			Finally
+				wb.Dispose()
 			End Try
 
-			Dim sr As New StreamReader(stream)
+			' Closing the reader closes the stream and with it the connection, also after a throw.
+			Using sr As New StreamReader(stream)
 
-			Do While sr.Peek >= 0
-				line = sr.ReadLine
-				' Split() breaks on each single whitespace character, so a line with a doubled
-				' separator gives extra tokens and is skipped.
-				s = line.Split()
-				If s.Count = 2 Then
-					' A duplicate application name throws here, leaving the lines read so far in
-					' the dictionary.
-					dict.Add(s(0), s(1))
-					IsNotNull = True
-				End If
-			Loop
+				Do While sr.Peek >= 0
+					line = sr.ReadLine
+					' Split() breaks on each single whitespace character, so a line with a doubled
+					' separator gives extra tokens and is skipped.
+					s = line.Split()
+					If s.Count = 2 Then
+						' A duplicate application name throws here, leaving the lines read so far in
+						' the dictionary.
+						dict.Add(s(0), s(1))
+						IsNotNull = True
+					End If
+				Loop
+			End Using
 		Catch ex As Exception
 			clsError.ShowError(ex)
 		End Try

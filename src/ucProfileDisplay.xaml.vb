@@ -338,6 +338,7 @@ Public Class ucProfileDisplay
             GetBitmapImage.EndInit()
         Catch ex As Exception
             ShowError(ex)
+            GetBitmapImage = Nothing
         End Try
     End Function
 

@@ -44,9 +44,10 @@ Public Class winError
         Try
             Dim mailto As String = "support@turboclt.example"
             Dim subject As String = $"Error in {txtProgram.Text}"
-            ' Line breaks are written as %0D%0A because a mailto body must be URL-encoded.
-            Dim Body As String = $"{txtProgram.Text} ver. {txtVersion.Text}%0D%0ATime: {txtTime.Text}%0D%0AOS: {txtOS.Text}%0D%0A%0D%0A{txtError.Text.Replace(vbCrLf, "%0D%0A")}"
-            Process.Start($"mailto:{mailto}?subject={subject}&body={Body}")
+            ' A mailto subject and body must be URL-encoded, which writes line breaks as %0D%0A. The
+            ' error text was split on carriage returns, so only its line feeds are left.
+            Dim Body As String = $"{txtProgram.Text} ver. {txtVersion.Text}{vbCrLf}Time: {txtTime.Text}{vbCrLf}OS: {txtOS.Text}{vbCrLf}{vbCrLf}{txtError.Text.Replace(vbLf, vbCrLf)}"
+            Process.Start($"mailto:{mailto}?subject={Uri.EscapeDataString(subject)}&body={Uri.EscapeDataString(Body)}")
         Catch ex As Exception
             MessageBox.Show("Unable to create email")
         Finally
