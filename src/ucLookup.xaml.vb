@@ -18,16 +18,16 @@ Public Class ucLookup
         Try
             Dim DB_Title As String = DvdNode.SelectSingleNode("Title").InnerText
             Dim DB_PID As String = DvdNode.SelectSingleNode("ID").InnerText
-            Dim DB_Rating As String = DvdNode.SelectSingleNode("ID_LocalityDesc").InnerText
+            Dim DB_Locality As String = DvdNode.SelectSingleNode("ID_LocalityDesc").InnerText
             Dim DB_Prod_Year As Integer = CInt(DvdNode.SelectSingleNode("ProductionYear").InnerText)
             ' When CreditedAs is set, the birth year is 0; otherwise it comes from the BirthYear
             ' attribute.
-            Dim CastPart As Boolean = (CredNode.Attributes("CreditedAs").Value <> String.Empty)
+            Dim HasCreditedAs As Boolean = (CredNode.Attributes("CreditedAs").Value <> String.Empty)
             Dim DB_Release As XmlNode = DvdNode.SelectSingleNode("Released")
-            Dim DB_Part As String = CredNode.Attributes("CreditedAs").Value
+            Dim DB_CreditedAs As String = CredNode.Attributes("CreditedAs").Value
             Dim DB_BirthYear As Integer
             ' Get the birth year by the credentials or by the cast
-            If CastPart Then
+            If HasCreditedAs Then
                 DB_BirthYear = 0
             Else
                 DB_BirthYear = CInt(CredNode.Attributes("BirthYear").Value)
@@ -97,7 +97,7 @@ Public Class ucLookup
             ' always added.
             If Not DB_Uncredited Then
                 ' Create and assign the value
-                Dim Credit As New clsCreditInfo(DB_Title, DB_OriginalTitle, DB_PID, DB_Type, DB_Prod_Year, DB_Rating, String.Join(",", MediaTypes.ToArray), DB_Date, DB_FullName, DB_Uncredited, DB_BirthYear, DB_Part)
+                Dim Credit As New clsCreditInfo(DB_Title, DB_OriginalTitle, DB_PID, DB_Type, DB_Prod_Year, DB_Locality, String.Join(",", MediaTypes.ToArray), DB_Date, DB_FullName, DB_Uncredited, DB_BirthYear, DB_CreditedAs)
 
                 g_CreditList.Add(Credit)
             End If
@@ -111,16 +111,16 @@ Public Class ucLookup
             Dim ActorList As XmlNodeList
             Dim DB_Title As String
             Dim Cast As XmlNode
-            Dim IsDuplicate As Boolean
+            Dim IsTelevision As Boolean
 
             ' IsTV?
             DB_Title = dvdNode.SelectSingleNode("Title").InnerText
             ' This is true when any genre text contains "Television", and it is passed on as the
-            ' duplicate flag.
-            IsDuplicate = dvdNode.SelectSingleNode("Genres").InnerText.Contains("Television")
+            ' television flag.
+            IsTelevision = dvdNode.SelectSingleNode("Genres").InnerText.Contains("Television")
 
-            ' Only return if {ZZZ} is NOT on the title OR if duplicate is not TRUE
-            If clsExclude.IsExcluded(DB_Title, IsDuplicate) Then
+            ' Only return if {ZZZ} is NOT on the title OR if television is not TRUE
+            If clsExclude.IsExcluded(DB_Title, IsTelevision) Then
                 Exit Sub
             End If
 
@@ -212,14 +212,14 @@ Public Class ucLookup
     End Sub
     Private Function GetCreditedAs(ByVal NameNode As XmlNode) As String
         Dim ReturnText As String = String.Empty
-        Dim DB_Part As String
+        Dim DB_CreditedAs As String
 
         Try
-            DB_Part = NameNode.Attributes("CreditedAs").Value
-            If DB_Part = String.Empty Then
+            DB_CreditedAs = NameNode.Attributes("CreditedAs").Value
+            If DB_CreditedAs = String.Empty Then
                 ReturnText = GetFullName(NameNode).ToLower
             Else
-                ReturnText = DB_Part.ToLower
+                ReturnText = DB_CreditedAs.ToLower
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -279,17 +279,17 @@ Public Class ucLookup
 
         Try
             Dim ProgressReporter As IProgress(Of Integer) = New Progress(Of Integer)(
-                Sub(ProgressPercentage As Integer)
-                    RaiseEvent UpdateProgress(ProgressPercentage, m_PidList.Count)
+                Sub(TitlesDone As Integer)
+                    RaiseEvent UpdateProgress(TitlesDone, m_PidList.Count)
 
-                    txtProgress.Text = $"{ProgressPercentage} of {m_PidList.Count}"
+                    txtProgress.Text = $"{TitlesDone} of {m_PidList.Count}"
 
                     ' The estimate waits until more than 10 titles are reported. For example, 60
                     ' seconds at 20 of 100 is 3 seconds each, so 80 left gives 240 seconds.
-                    If ProgressPercentage > 10 Then
+                    If TitlesDone > 10 Then
                         Dim Elapsed = (Now - m_StartTime)
-                        Dim PercentageTime As Single = CSng(Elapsed.TotalSeconds / ProgressPercentage)
-                        Dim Estimated = TimeSpan.FromSeconds((m_PidList.Count - ProgressPercentage) * PercentageTime)
+                        Dim SecondsPerTitle As Single = CSng(Elapsed.TotalSeconds / TitlesDone)
+                        Dim Estimated = TimeSpan.FromSeconds((m_PidList.Count - TitlesDone) * SecondsPerTitle)
                         Dim Left = Now + Estimated
 
                         txtEstimate.Text = $"Estimated time left: {Estimated.ToString("hh\:mm\:ss")} (At {Left.ToLongTimeString})"
@@ -297,23 +297,23 @@ Public Class ucLookup
                 End Sub)
 
             ' This is the count of full batches. For example, 23 titles by 10 gives 2 full batches
-            ' and a residual of 3, so MaxCount is 3.
-            Dim DoneBy = m_PidList.Count \ m_BatchBy
+            ' and a residual of 3, so BatchCount is 3.
+            Dim FullBatches = m_PidList.Count \ m_BatchBy
 
             ' Break all the connections into small chunks because JoliePHP dies with so many connection at the same time
-            Dim Mod2 As Integer = m_PidList.Count Mod m_BatchBy
+            Dim Residual As Integer = m_PidList.Count Mod m_BatchBy
 
             Dim BatchList As New List(Of List(Of String))
-            Dim MaxCount As Integer = DoneBy
+            Dim BatchCount As Integer = FullBatches
 
             'When there is a residual then add another
-            If Mod2 > 0 Then
-                MaxCount += 1
+            If Residual > 0 Then
+                BatchCount += 1
             End If
 
             ' Create the list of few connections
             Await Task.Run(Sub()
-                               For Batch = 0 To MaxCount - 1
+                               For Batch = 0 To BatchCount - 1
                                    Dim PidList As New List(Of String)
                                    ' The last batch can run past the end of the list. With 23
                                    ' titles, batch 2 spans indexes 20..29, and the bound check
@@ -332,7 +332,7 @@ Public Class ucLookup
             m_cts = New CancellationTokenSource
             Dim Token As CancellationToken = m_cts.Token
             Await Task.Run(Sub()
-                               For Batch = 0 To MaxCount - 1
+                               For Batch = 0 To BatchCount - 1
                                    ' Cancellation is checked only between batches, so a request
                                    ' already sent finishes first. The exception passes through the
                                    ' Await to the OperationCanceledException handler.
@@ -345,7 +345,7 @@ Public Class ucLookup
                                    ' This reports the titles handled before this batch. The last
                                    ' report is the start of the final batch, not m_PidList.Count.
                                    ProgressReporter?.Report(Batch * m_BatchBy)
-                                   Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""xml""&col=""byid""&pers=""true""&idlist=""{String.Format("{0}", IDList)}""")
+                                   Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""xml""&col=""byid""&pers=""true""&idlist=""{IDList}""")
 
                                    ' Status 200 and 100 are both parsed; any other status only
                                    ' shows the error, and the next batch still runs.

@@ -68,7 +68,7 @@ Public Class JolieTests
 	Public Sub BatchLookupReturnsTheListedProfiles()
 		' ucLookup.BackgroundLookup's query; a single ID gets a trailing comma.
 		Dim IDList As String = "025192000003,"
-		Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""xml""&col=""byid""&pers=""true""&idlist=""{String.Format("{0}", IDList)}""")
+		Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""xml""&col=""byid""&pers=""true""&idlist=""{IDList}""")
 
 		Assert.Equal("200", Result.HTTPResult)
 		Assert.Equal({"025192000003"}, Ids(Result.RawData, "/Collection/DVD/ID"))
