@@ -9,12 +9,12 @@ Imports Microsoft.Web.WebView2.Core
 Partial Public Class ucScraper
 
 #Region "Constants"
-    Private Const cStart As String = "<tr class=""CreditDiv"">"
-    Private Const cStart2 As String = "<a href=""javascript:__doPostBack"
+    Private Const cCreditsStart As String = "<tr class=""CreditDiv"">"
+    Private Const cPagerLink As String = "<a href=""javascript:__doPostBack"
 
-    Private Const cEnd As String = "</table>"
+    Private Const cTableEnd As String = "</table>"
 
-    Private Const cEnd2 As String = "</tr><tr style=""background-color:#E0E0E0;"">"
+    Private Const cGreyRow As String = "</tr><tr style=""background-color:#E0E0E0;"">"
 #End Region
 
 #Region "Variables"
@@ -33,7 +33,6 @@ Partial Public Class ucScraper
 
     Private m_PageNum As Integer = 1
     Private m_Sleep As Integer
-    Private m_Start As Date
 
     Public NumPages As Integer
 
@@ -86,11 +85,11 @@ Partial Public Class ucScraper
                 ' The block from the first pager link to the next table end is skipped. The rows
                 ' run from that table end to the grey row marker, which gives the Substring start
                 ' and length.
-                Dim intStart As Integer = m_Data.IndexOf(cStart2)
-                Dim intEnd As Integer = m_Data.Substring(intStart).IndexOf(cEnd)
+                Dim intStart As Integer = m_Data.IndexOf(cPagerLink)
+                Dim intEnd As Integer = m_Data.Substring(intStart).IndexOf(cTableEnd)
                 Dim intDataStart As Integer = intStart + intEnd
-                Dim intEnd2 As Integer = m_Data.Substring(intDataStart).IndexOf(cEnd2)
-                Dim strData As String = m_Data.Substring(intDataStart, intEnd2)
+                Dim intDataLength As Integer = m_Data.Substring(intDataStart).IndexOf(cGreyRow)
+                Dim strData As String = m_Data.Substring(intDataStart, intDataLength)
 
                 Dim PidList As List(Of String) = GetPids(strData)
                 AddToAllPids(PidList)
@@ -129,7 +128,6 @@ Partial Public Class ucScraper
                         m_bgw.RunWorkerAsync(m_PageNum)
                     End If
                 Else
-                    Dim ts As TimeSpan = Now - m_Start
                     ' The last page is compared with the one before it as well.
                     If String.Join(",", PidList.ToArray) = m_OldPids Then
                         MessageBox.Show(String.Format("Scrape delay {0} mSec is too short!", m_Sleep) & vbCrLf & "Change it in Settings!", My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -204,24 +202,24 @@ Partial Public Class ucScraper
     End Function
 
     Private Function GetNumPages() As Integer
-        Dim PageNum As Integer
+        Dim PageCount As Integer
         Try
             Dim intStart As Integer = m_Data.IndexOf("credited in the following")
-            Dim intStart2 As Integer = m_Data.Substring(intStart).IndexOf("(") + intStart + 1
+            Dim intCountStart As Integer = m_Data.Substring(intStart).IndexOf("(") + intStart + 1
             ' Takes the text after the "(" up to the first space as the title count.
-            Dim intNumTitles As Integer = CInt((m_Data.Substring(intStart2, 10)).Split(CChar(" "))(0))
+            Dim intNumTitles As Integer = CInt((m_Data.Substring(intCountStart, 10)).Split(" "c)(0))
 
             ' Rounds up to whole pages of 25 rows: 60 titles give 2 remainder 10, so 3 pages. A
             ' failed parse returns 0.
-            Dim [Rem] As Integer = intNumTitles Mod 25
-            PageNum = intNumTitles \ 25
-            If [Rem] > 0 Then
-                PageNum = PageNum + 1
+            Dim Remainder As Integer = intNumTitles Mod 25
+            PageCount = intNumTitles \ 25
+            If Remainder > 0 Then
+                PageCount = PageCount + 1
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
-        Return PageNum
+        Return PageCount
     End Function
 
     Private Function GetPids(Data As String) As List(Of String)
@@ -344,18 +342,17 @@ Partial Public Class ucScraper
                 webView.IsEnabled = False
                 m_AbortCalled = False
                 btnAbort.Visibility = Windows.Visibility.Visible
-                m_Start = Now
                 m_PageNum = 1
                 m_AllPids.Clear()
                 GetSearchedName()
                 g_StartTime = Now
                 NumPages = GetNumPages()
-                Dim StartIndex As Integer = m_Data.IndexOf(cStart)
+                Dim StartIndex As Integer = m_Data.IndexOf(cCreditsStart)
                 Select Case NumPages
                     Case 0
                     ' A single page is parsed in place with no paging.
                     Case 1
-                        Dim EndIndex As Integer = m_Data.Substring(StartIndex).IndexOf(cEnd)
+                        Dim EndIndex As Integer = m_Data.Substring(StartIndex).IndexOf(cTableEnd)
                         Dim Data As String = m_Data.Substring(StartIndex, EndIndex)
                         Dim PidList As List(Of String) = GetPids(Data)
                         m_OldPids = String.Empty
