@@ -164,13 +164,12 @@ Public Class ucAnalyzer
             ' 6. Count of profiles for Cast.
 
             '*** Setup a structure of credits grouped by birth year.
-            Dim cCreditHeirarchy As New SortedList(Of Integer, clsByCredits)
             ' m_CurrPerson is always a new hierarchy, and m_PersonList stores it for this name,
             ' replacing the one of an earlier run.
-            m_CurrPerson = cCreditHeirarchy
+            m_CurrPerson = New SortedList(Of Integer, clsByCredits)
 
             ' Start adding people to the list.
-            m_PersonList(Person) = cCreditHeirarchy
+            m_PersonList(Person) = m_CurrPerson
 
             gbOtherNames.Visibility = Visibility.Visible
 
@@ -179,27 +178,27 @@ Public Class ucAnalyzer
             ' Group titles by birth year.
             For indx = 0 To g_CreditList.Count - 1
 
-                Dim by As clsCreditInfo
-                by = g_CreditList.Item(indx)
-                Dim byBY = by.BirthYear
+                Dim credit As clsCreditInfo
+                credit = g_CreditList.Item(indx)
+                Dim birthYear = credit.BirthYear
 
                 ' Put movies into proper by bucket.
                 Dim byCred As clsByCredits
 
                 ' Add new item?
-                If Not m_CurrPerson.ContainsKey(byBY) Then
+                If Not m_CurrPerson.ContainsKey(birthYear) Then
 
                     ' A birth year of 0 is a bucket of its own, and its row shows the bare name
                     ' with no year.
-                    byCred = New clsByCredits(Person, byBY)
-                    m_CurrPerson.Item(byBY) = byCred
+                    byCred = New clsByCredits(Person, birthYear)
+                    m_CurrPerson.Item(birthYear) = byCred
 
                     ' No.
                 Else
-                    byCred = m_CurrPerson.Item(byBY)
+                    byCred = m_CurrPerson.Item(birthYear)
                 End If
 
-                byCred.Add(by)
+                byCred.Add(credit)
 
             Next
 
@@ -248,12 +247,10 @@ Public Class ucAnalyzer
 
                             '*** Handle Crew
                             ' Add movie role count for row display.
-                            Dim str = $"{strTitle}"
-                            If Not crewTitles.Contains(str) Then crewTitles.Add(str)
+                            If Not crewTitles.Contains(strTitle) Then crewTitles.Add(strTitle)
 
                             ' Add profile count for row display.
-                            str = $"{credit.PID}"
-                            If Not crewProfiles.Contains(str) Then crewProfiles.Add(str)
+                            If Not crewProfiles.Contains(credit.PID) Then crewProfiles.Add(credit.PID)
 
                             ' RoleList is for the CrewRoles to show a list of the jobs they did and how many.
                             If Not roleList.ContainsKey(credit.Role) Then
@@ -859,12 +856,12 @@ Public Class ucAnalyzer
 
         Try
 
-            Dim strTitle As String = tvCredits.Items(0).Header
+            Dim strName As String = tvCredits.Items(0).Header
             Dim subs() = DirectCast(DirectCast(tvCredits.SelectedItem, TreeViewItem).Header, String).Split("|")
             Dim pid = subs(4)
 
             ' Flag to display images first?
-            Dim winDsply As New winDisplay(pid, strTitle) With {.ShowImages = m_ShowImages}
+            Dim winDsply As New winDisplay(pid, strName) With {.ShowImages = m_ShowImages}
             winDsply.ShowDialog()
 
         Catch ex As Exception
