@@ -77,7 +77,7 @@ Public Class clsUpdate
 
 		' Downloads the file and returns true if at least one line retrieved, false else
 
-		Dim IsNotNull As Boolean = False
+		Dim HasEntries As Boolean = False
 
 		Try
 			' The dictionary is rebuilt on every check from a fresh download.
@@ -110,7 +110,7 @@ Public Class clsUpdate
 						' A duplicate application name throws here, leaving the lines read so far in
 						' the dictionary.
 						dict.Add(s(0), s(1))
-						IsNotNull = True
+						HasEntries = True
 					End If
 				Loop
 			End Using
@@ -118,7 +118,7 @@ Public Class clsUpdate
 			clsError.ShowError(ex)
 		End Try
 
-		Return IsNotNull
+		Return HasEntries
 
 
 	End Function
@@ -136,17 +136,17 @@ Public Class clsUpdate
 		' False   = ProgName has same or older Version than CurrentVersion (or error)
 
 		Try
-			Dim new1() As String = CurrentVersion.Split(CChar("."))
-			Dim old1() As String = dict(ProgName).Split(CChar("."))
+			Dim current() As String = CurrentVersion.Split("."c)
+			Dim listed() As String = dict(ProgName).Split("."c)
 
 			' Parts are compared in order, e.g. current 1.2.3 against listed 1.3.0 returns True at
 			' the minor part. Missing or non-numeric parts throw and give False.
-			If CInt(new1(0)) > CInt(old1(0)) Then Return False
-			If CInt(new1(0)) < CInt(old1(0)) Then Return True
-			If CInt(new1(1)) > CInt(old1(1)) Then Return False
-			If CInt(new1(1)) < CInt(old1(1)) Then Return True
-			If CInt(new1(2)) > CInt(old1(2)) Then Return False
-			If CInt(new1(2)) < CInt(old1(2)) Then Return True
+			If CInt(current(0)) > CInt(listed(0)) Then Return False
+			If CInt(current(0)) < CInt(listed(0)) Then Return True
+			If CInt(current(1)) > CInt(listed(1)) Then Return False
+			If CInt(current(1)) < CInt(listed(1)) Then Return True
+			If CInt(current(2)) > CInt(listed(2)) Then Return False
+			If CInt(current(2)) < CInt(listed(2)) Then Return True
 		Catch ex As Exception
 			clsError.ShowError(ex)
 		End Try

@@ -37,7 +37,7 @@ Public Class clsWindowPosition
 		Try
 			' DWord values are 32-bit integers, so fractional sizes and positions are not kept. A
 			' minimized window is saved as normal, so the next start does not open out of sight.
-			rk.SetValue("State", CDbl(If(Win.WindowState = WindowState.Minimized, WindowState.Normal, Win.WindowState)), RegistryValueKind.DWord)
+			rk.SetValue("State", If(Win.WindowState = WindowState.Minimized, WindowState.Normal, Win.WindowState), RegistryValueKind.DWord)
 			rk.SetValue("Left", Win.Left, RegistryValueKind.DWord)
 			rk.SetValue("Top", Win.Top, RegistryValueKind.DWord)
 			rk.SetValue("Height", Win.Height, RegistryValueKind.DWord)

@@ -75,12 +75,12 @@ Public Class ucProfileDisplay
         Try
             ' A new table on every call, so rows from the previous profile never carry over.
             m_CastTable = New DataTable("CastData")
-            Dim first As DataColumn = New DataColumn("Name")
-            Dim second As DataColumn = New DataColumn("Role")
+            Dim NameColumn As DataColumn = New DataColumn("Name")
+            Dim RoleColumn As DataColumn = New DataColumn("Role")
             Dim DividerColumn As DataColumn = New DataColumn("IsDivider", Type.GetType("System.Boolean"))
             Dim SearchedColumn As DataColumn = New DataColumn("IsSearched", Type.GetType("System.Boolean"))
-            m_CastTable.Columns.Add(first)
-            m_CastTable.Columns.Add(second)
+            m_CastTable.Columns.Add(NameColumn)
+            m_CastTable.Columns.Add(RoleColumn)
             m_CastTable.Columns.Add(DividerColumn)
             m_CastTable.Columns.Add(SearchedColumn)
             For Each x As Xml.XmlNode In ActorsNode.ChildNodes
@@ -152,12 +152,12 @@ Public Class ucProfileDisplay
     Private Sub DisplayCrew(ByVal CreditsNode As Xml.XmlNode)
         Try
             m_CrewTable = New DataTable("CrewData")
-            Dim first As DataColumn = New DataColumn("Name")
-            Dim second As DataColumn = New DataColumn("Role")
+            Dim NameColumn As DataColumn = New DataColumn("Name")
+            Dim RoleColumn As DataColumn = New DataColumn("Role")
             Dim DividerColumn As DataColumn = New DataColumn("IsDivider", Type.GetType("System.Boolean"))
             Dim SearchedColumn As DataColumn = New DataColumn("IsSearched", Type.GetType("System.Boolean"))
-            m_CrewTable.Columns.Add(first)
-            m_CrewTable.Columns.Add(second)
+            m_CrewTable.Columns.Add(NameColumn)
+            m_CrewTable.Columns.Add(RoleColumn)
             m_CrewTable.Columns.Add(DividerColumn)
             m_CrewTable.Columns.Add(SearchedColumn)
             For Each x As Xml.XmlNode In CreditsNode.ChildNodes
