@@ -893,8 +893,8 @@ Public Class ucAnalyzer
             If strTbi.StartsWith("Name: ") Then
 
                 ' Name Lookup.
-                Dim tmp = strTbi.Substring(5)
-                url = $"https://www.imdb.com/find/?s=nm&q={tmp}&ref_=nv_sr_sm"
+                Dim personName = strTbi.Substring(5)
+                url = $"https://www.imdb.com/find/?s=nm&q={personName}&ref_=nv_sr_sm"
 
             Else
 
@@ -1063,9 +1063,9 @@ Public Class ucAnalyzer
                     Else
 
                         ' Make it.
-                        Dim tmp As New SortedList(Of String, clsCreditInfo)
-                        tmp.Add(idxPid, credit)
-                        yearGroups.Add(title, tmp)
+                        Dim titleCredits As New SortedList(Of String, clsCreditInfo)
+                        titleCredits.Add(idxPid, credit)
+                        yearGroups.Add(title, titleCredits)
 
                     End If
 
